@@ -1261,7 +1261,7 @@ AndAlso (MyBase.Text = String.Empty OrElse MyBase.Text = mstrDefaultValue)
                     ' Position is the 1-based index of the text element, not of the char. A pair
                     ' before it counts as one step.
                     .Position = intCount
-                    .SpecialChar = chrTarget
+                    .SpecialChar = Info.Current
                 End With
                 '文字追加
                 mintSurrogateChar += 1
@@ -1296,7 +1296,7 @@ AndAlso (MyBase.Text = String.Empty OrElse MyBase.Text = mstrDefaultValue)
                 ReDim Preserve mstSpecial(mintSpecialChar)
                 With mstSpecial(mintSpecialChar)
                     .Position = intCount
-                    .SpecialChar = chrTarget
+                    .SpecialChar = Info.Current
                 End With
                 '文字追加
                 mintSpecialChar += 1
