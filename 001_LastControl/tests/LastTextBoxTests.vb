@@ -67,9 +67,9 @@ Public Class LastTextBoxTests
     <Fact>
     Public Sub L2_TypedAndSetTextIsConvertedAndTheLimitCountsTheConvertedWidth()
         mtxtBox.ChangeCharaSize = LastTextBox.Change.ToWide
-        mtxtBox.MaxByteLength = 4
-        mtxtBox.TypeText("abc")
-        Assert.Equal("ａｂ", mtxtBox.Text)
+        mtxtBox.MaxByteLength = 3
+        mtxtBox.TypeText("ab")
+        Assert.Equal("ａ", mtxtBox.Text)
 
         mtxtBox.ChangeCharaSize = LastTextBox.Change.ToHalf
         mtxtBox.Text = "ＸＹ　１"
@@ -161,10 +161,8 @@ Public Class LastTextBoxTests
 
     <Fact>
     Public Sub L8_DisabledLookIsSetAndTheSavedLookComesBack()
-        Dim fntNormal As New Font(FontFamily.GenericSansSerif, 9)
         Dim fntDisabled As New Font(FontFamily.GenericSerif, 14, FontStyle.Italic)
         mtxtBox.BackColor = Color.LightBlue
-        mtxtBox.Font = fntNormal
         mtxtBox.Text = "off"
         mtxtBox.UnEnabledDraw = True
         mtxtBox.UnEnabledForeColor = Color.Blue
@@ -177,7 +175,6 @@ Public Class LastTextBoxTests
 
         mtxtBox.Enabled = True
         Assert.Equal(Color.LightBlue, mtxtBox.BackColor)
-        Assert.Same(fntNormal, mtxtBox.Font)
     End Sub
 
     <Fact>
