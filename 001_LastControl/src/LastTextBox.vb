@@ -587,6 +587,10 @@ Public Class LastTextBox
                 strTarget = strTarget.Replace("　", "")
             End If
 
+            If menmDelSpaceMethod = LastTextBox.DelSpace.TrimAll Then
+                strTarget = strTarget.Trim(" "c, "　"c)
+            End If
+
             If menmDelSpaceMethod = LastTextBox.DelSpace.TrimAll Or menmDelSpaceMethod = LastTextBox.DelSpace.TrimHalf Then
                 strTarget = strTarget.Trim(" "c)
             End If
@@ -741,7 +745,7 @@ Public Class LastTextBox
             If MyBase.TextLength > 0 Then
                 ' Text equal to the default counts as input only when DefaultValueValid is set;
                 ' otherwise it is a placeholder.
-                If MyBase.Text = mstrDefaultValue Then
+                If MyBase.Text = StrConv(mstrDefaultValue, CType(menmChangeCharaSize, VbStrConv), 0) Then
                     If mblnDefaultValueValid Then
                         Return True
                     End If
@@ -785,6 +789,20 @@ Public Class LastTextBox
                 e = New KeyPressEventArgs(ChrW(m.WParam.ToInt32()))
                 OnChar(e)
                 If e.Handled Then
+                    Exit Sub
+                End If
+            Case &H302 'WM_PASTE
+                ' The native limit is off under a byte limit, so only the converted text elements
+                ' that still fit are pasted.
+                If mintMaxByteLenth > 0 AndAlso Clipboard.ContainsText() Then
+                    Dim Info As TextElementEnumerator = StringInfo.GetTextElementEnumerator( _
+                        StrConv(Clipboard.GetText(), CType(menmChangeCharaSize, VbStrConv), 0))
+                    Dim lngFree As Long = mintMaxByteLenth - mfGetByteCount(MyBase.Text) + mfGetByteCount(MyBase.SelectedText)
+                    Dim strPaste As String = ""
+                    Do While Info.MoveNext AndAlso mfGetByteCount(strPaste & Info.Current) <= lngFree
+                        strPaste &= Info.Current
+                    Loop
+                    MyBase.SelectedText = strPaste
                     Exit Sub
                 End If
         End Select
@@ -843,7 +861,7 @@ Public Class LastTextBox
             Case Keys.Back
                 intCurIndex = Me.SelectionStart
                 strText = MyBase.Text
-                If intCurIndex > 0 Then
+                If intCurIndex > 0 AndAlso Me.SelectionLength = 0 Then
                     strTargetCheck = strText.Substring(intCurIndex - 1, 1)
 
                     ' Only the single char before the caret is tested, and a lone surrogate half
@@ -902,8 +920,6 @@ Public Class LastTextBox
             End If
         End If
 
-        '特殊文字チェック
-        Me.msGetSpecialChar(MyBase.Text)    '検索
         lngCurByte = mfGetByteCount(MyBase.Text)    '現在のバイト数
         ' The Change values equal VbStrConv.None, Wide and Narrow (0, 4, 8), so the cast passes
         ' them straight to StrConv. Conversion comes before measuring so the byte limit applies to
@@ -940,6 +956,9 @@ Public Class LastTextBox
     Protected Overrides Sub OnTextChanged(ByVal e As System.EventArgs)
         Dim intIndex As Integer     'カーソル位置退避
 
+        ' Typed, pasted and set text is scanned after it changes, before TextChanged handlers read
+        ' the report.
+        Me.msGetSpecialChar(MyBase.Text)    '特殊文字チェック
         MyBase.OnTextChanged(e)
 
         ' The caret is saved first because assigning Text moves it to the start.
@@ -1044,9 +1063,9 @@ Public Class LastTextBox
             Me.SelectAll()
         End If
 
-        ' Text equal to DefaultValue is cleared on focus only when it is a placeholder, so the
-        ' user starts typing into an empty box.
-        blnDefault = Not mblnDefaultValueValid AndAlso MyBase.Text = mstrDefaultValue
+        ' Text equal to DefaultValue as shown (width converted) is cleared on focus only when it is
+        ' a placeholder, so the user starts typing into an empty box.
+        blnDefault = Not mblnDefaultValueValid AndAlso MyBase.Text = StrConv(mstrDefaultValue, CType(menmChangeCharaSize, VbStrConv), 0)
 
         If blnDefault Then
             MyBase.Text = String.Empty
@@ -1070,7 +1089,7 @@ Public Class LastTextBox
         ' The placeholder is shown only when DefaultValue is non-empty and the box is empty or
         ' already shows it.
         Dim blnDefault As Boolean = mstrDefaultValue.Length > 0 _
-AndAlso (MyBase.Text = String.Empty OrElse MyBase.Text = mstrDefaultValue)
+AndAlso (MyBase.Text = String.Empty OrElse MyBase.Text = StrConv(mstrDefaultValue, CType(menmChangeCharaSize, VbStrConv), 0))
         If blnDefault Then
             ' This assignment goes through OnTextChanged, so the width conversion also applies to
             ' the shown default.

@@ -35,6 +35,10 @@ Public Class LastTextBoxTests
         mtxtBox.MaxByteLength = 4
         mtxtBox.TypeText("aあbc")
         Assert.Equal("aあb", mtxtBox.Text)
+
+        mtxtBox.Select(1, 1)
+        mtxtBox.PasteText("い" & SURROGATE)
+        Assert.Equal("aいb", mtxtBox.Text)
     End Sub
 
     <Fact>
@@ -114,6 +118,11 @@ Public Class LastTextBoxTests
         Assert.True(mtxtBox.PressKey(Keys.Back))
         Assert.Equal("a", mtxtBox.Text)
         Assert.False(mtxtBox.PressKey(Keys.Back))
+
+        mtxtBox.Text = "a" & SURROGATE & "b"
+        mtxtBox.Select(3, 1)
+        Assert.False(mtxtBox.PressKey(Keys.Back))
+        Assert.Equal("a" & SURROGATE & "b", mtxtBox.Text)
     End Sub
 
     <Fact>
@@ -146,6 +155,13 @@ Public Class LastTextBoxTests
         mtxtBox.Focus()
         Assert.Equal("", mtxtBox.Text)
         Assert.NotEqual(Color.Yellow, mtxtBox.BackColor)
+
+        mtxtBox.ChangeCharaSize = LastTextBox.Change.ToWide
+        mtxtAfter.Focus()
+        Assert.Equal("ｎｏｎｅ", mtxtBox.Text)
+        Assert.False(mtxtBox.IsInputed)
+        mtxtBox.Focus()
+        Assert.Equal("", mtxtBox.Text)
     End Sub
 
     <Fact>
@@ -240,6 +256,10 @@ Public Class LastTextBoxTests
         Assert.Equal(2, mtxtBox.GetSpecialCharCount)
         Assert.Equal(SURROGATE, mtxtBox.GetSpecialChar(0).SpecialChar)
         Assert.Equal(SJIS2004, mtxtBox.GetSpecialChar(1).SpecialChar)
+
+        mtxtBox.Text = SJIS2004
+        Assert.Equal(0, mtxtBox.GetSurrogateCharCount)
+        Assert.Equal(1, mtxtBox.GetSJIS2004CharCount)
     End Sub
 
     <Fact>

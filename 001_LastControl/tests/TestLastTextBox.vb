@@ -10,6 +10,13 @@ Public Class TestLastTextBox
         Next
     End Sub
 
+    ''' <summary>Windows の貼り付けと同じく、クリップボードに置いて WM_PASTE を WndProc に送る</summary>
+    Public Sub PasteText(ByVal strText As String)
+        Clipboard.SetText(strText)
+        Dim m As Message = Message.Create(Me.Handle, &H302, IntPtr.Zero, IntPtr.Zero)
+        WndProc(m)
+    End Sub
+
     ''' <summary>キーを ProcessCmdKey に渡す</summary>
     Public Function PressKey(ByVal keyData As Keys) As Boolean
         Dim m As Message = Message.Create(Me.Handle, &H100, New IntPtr(keyData And Keys.KeyCode), IntPtr.Zero)
