@@ -1,7 +1,7 @@
 Imports System.Runtime.InteropServices
 Imports LastControl
 
-''' <summary>LastTextBox のジョブ (L1～L14) のテスト。フォーム上の実物に WM_CHAR、キー、フォーカスを送る。</summary>
+''' <summary>LastTextBox のテスト。フォーム上の実物に WM_CHAR、キー、フォーカスを送る。</summary>
 Public Class LastTextBoxTests
     Implements IDisposable
 
@@ -31,7 +31,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L1_TypingStopsAtMaxByteLength()
+    Public Sub TypingStopsAtMaxByteLength()
         mtxtBox.MaxByteLength = 4
         mtxtBox.TypeText("aあbc")
         Assert.Equal("aあb", mtxtBox.Text)
@@ -42,7 +42,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L1_SelectionFreesItsBytesAndASurrogatePairIsTakenOrRefusedWhole()
+    Public Sub SelectionFreesItsBytesAndASurrogatePairIsTakenOrRefusedWhole()
         mtxtBox.MaxByteLength = 6
         mtxtBox.TypeText("aあいう" & SURROGATE)
         Assert.Equal("aあい", mtxtBox.Text)
@@ -57,7 +57,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L1_MaxLengthAndMaxByteLengthTurnEachOtherOff()
+    Public Sub MaxLengthAndMaxByteLengthTurnEachOtherOff()
         mtxtBox.MaxByteLength = 4
         mtxtBox.MaxLength = 10
         Assert.Equal(0, mtxtBox.MaxByteLength)
@@ -69,7 +69,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L2_TypedAndSetTextIsConvertedAndTheLimitCountsTheConvertedWidth()
+    Public Sub TypedAndSetTextIsConvertedAndTheLimitCountsTheConvertedWidth()
         mtxtBox.ChangeCharaSize = LastTextBox.Change.ToWide
         mtxtBox.MaxByteLength = 3
         mtxtBox.TypeText("ab")
@@ -81,7 +81,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L3_EnterFollowsMotionPressEnter()
+    Public Sub EnterFollowsMotionPressEnter()
         mtxtBox.Multiline = True
         Assert.False(mtxtBox.PressKey(Keys.Enter))
 
@@ -105,14 +105,14 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L4_CtrlASelectsAll()
+    Public Sub CtrlASelectsAll()
         mtxtBox.Text = "abc"
         Assert.True(mtxtBox.PressKey(Keys.Control Or Keys.A))
         Assert.Equal(3, mtxtBox.SelectionLength)
     End Sub
 
     <Fact>
-    Public Sub L5_BackspaceRemovesBothHalvesOfASurrogatePair()
+    Public Sub BackspaceRemovesBothHalvesOfASurrogatePair()
         mtxtBox.Text = "a" & SURROGATE
         mtxtBox.SelectionStart = 3
         Assert.True(mtxtBox.PressKey(Keys.Back))
@@ -126,7 +126,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L6_PermitSurrogateAndPermitSJIS2004RefuseTheirCharacters()
+    Public Sub PermitSurrogateAndPermitSJIS2004RefuseTheirCharacters()
         mtxtBox.PermitSurrogate = False
         mtxtBox.TypeText("a" & SURROGATE & SJIS2004)
         Assert.Equal("a" & SJIS2004, mtxtBox.Text)
@@ -138,7 +138,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L7_PlaceholderIsShownOnLeaveAndClearedOnFocus()
+    Public Sub PlaceholderIsShownOnLeaveAndClearedOnFocus()
         Dim fntDefault As New Font(FontFamily.GenericSerif, 14, FontStyle.Bold)
         mtxtBox.DefaultValue = "none"
         mtxtBox.DefaultValueDraw = True
@@ -165,7 +165,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L7_DefaultValueValidKeepsThePlaceholderAsInput()
+    Public Sub DefaultValueValidKeepsThePlaceholderAsInput()
         mtxtBox.DefaultValue = "none"
         mtxtBox.DefaultValueValid = True
         mtxtBox.Focus()
@@ -176,7 +176,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L8_DisabledLookIsSetAndTheSavedLookComesBack()
+    Public Sub DisabledLookIsSetAndTheSavedLookComesBack()
         Dim fntDisabled As New Font(FontFamily.GenericSerif, 14, FontStyle.Italic)
         mtxtBox.BackColor = Color.LightBlue
         mtxtBox.Text = "off"
@@ -194,7 +194,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L9_SelectGotFocusSelectsAll()
+    Public Sub SelectGotFocusSelectsAll()
         mtxtBox.Text = "abc"
         mtxtBox.SelectGotFocus = True
         mtxtBox.Focus()
@@ -202,7 +202,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L10_NotWordWrapInstallsANonBreakingProcedureWhileFocused()
+    Public Sub NotWordWrapInstallsANonBreakingProcedureWhileFocused()
         mtxtBox.Multiline = True
         mtxtBox.NotWordWrap = True
         mtxtBox.Focus()
@@ -223,7 +223,7 @@ Public Class LastTextBoxTests
     <InlineData(LastTextBox.DelSpace.DeleteHalf, "　ab　")>
     <InlineData(LastTextBox.DelSpace.DeleteWide, " a b ")>
     <InlineData(LastTextBox.DelSpace.DeleteAll, "ab")>
-    Public Sub L11_DeleteSpaceTextFollowsDelSpaceMethod(ByVal enmMethod As LastTextBox.DelSpace, ByVal strExpected As String)
+    Public Sub DeleteSpaceTextFollowsDelSpaceMethod(ByVal enmMethod As LastTextBox.DelSpace, ByVal strExpected As String)
         mtxtBox.Text = " 　a b　 "
         mtxtBox.DelSpaceMethod = enmMethod
         Assert.Equal(strExpected, mtxtBox.DeleteSpaceText)
@@ -231,7 +231,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L12_TextFiguresCountElementsBytesAndSpecialCharacters()
+    Public Sub TextFiguresCountElementsBytesAndSpecialCharacters()
         mtxtBox.Text = "aあ" & SURROGATE
         Assert.Equal(3L, mtxtBox.GetCharCount)
         Assert.Equal(7L, mtxtBox.GetByteLength)
@@ -246,7 +246,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L13_TypingReportsSpecialCharactersByPosition()
+    Public Sub TypingReportsSpecialCharactersByPosition()
         mtxtBox.TypeText("a" & SURROGATE & SJIS2004 & "b")
         Assert.Equal(1, mtxtBox.GetSurrogateCharCount)
         Assert.Equal(2, mtxtBox.GetSurrogateChar(0).Position)
@@ -263,7 +263,7 @@ Public Class LastTextBoxTests
     End Sub
 
     <Fact>
-    Public Sub L14_GetLineCountCountsTheShownLines()
+    Public Sub GetLineCountCountsTheShownLines()
         mtxtBox.Multiline = True
         Assert.Equal(0, mtxtBox.GetLineCount)
         mtxtBox.Text = "one" & vbCrLf & "two" & vbCrLf & "three"
