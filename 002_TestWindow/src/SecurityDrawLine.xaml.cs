@@ -100,7 +100,7 @@ namespace TestWindow
             Check_PassPoint(RET);
 
             //描画処理
-            Draw_PassPoint(P.X, P.Y, new SolidColorBrush(Color.FromRgb((byte)0x00, (byte)0x18, (byte)0xF0)));
+            Draw_PassPoint(P.X, P.Y, new SolidColorBrush(Color.FromRgb(0x00, 0x18, 0xF0)));
         }
 
         //マウス移動
@@ -116,18 +116,18 @@ namespace TestWindow
 
                 if (FLG_PASSPOINTNUM < 9)
                 { 
-                    RetBru = new SolidColorBrush(Color.FromRgb((byte)0x00, (byte)0x18, (byte)0xF0));
+                    RetBru = new SolidColorBrush(Color.FromRgb(0x00, 0x18, 0xF0));
                 }
                 else
                 {
                     if (Check_OKRoot())
                     {
-                        RetBru = new SolidColorBrush(Color.FromRgb((byte)0x18, (byte)0xF0, (byte)0x00));
+                        RetBru = new SolidColorBrush(Color.FromRgb(0x18, 0xF0, 0x00));
                         B_OK.IsEnabled = true;
                     }
                     else
                     { 
-                        RetBru = new SolidColorBrush(Color.FromRgb((byte)0xF0, (byte)0x18, (byte)0x00));
+                        RetBru = new SolidColorBrush(Color.FromRgb(0xF0, 0x18, 0x00));
                     }
                 }
                 Draw_PassPoint(P.X, P.Y, RetBru);
@@ -290,7 +290,7 @@ namespace TestWindow
                 B_OK.IsEnabled = false;
 
                 //9点の色を変える//
-                for (int i = 0; i < 9; i++) DOTARRAY[i].Fill = new SolidColorBrush(Color.FromRgb((byte)0x80, (byte)0x80, (byte)0x80));
+                for (int i = 0; i < 9; i++) DOTARRAY[i].Fill = new SolidColorBrush(Color.FromRgb(0x80, 0x80, 0x80));
                 CV_MAIN.Children.Clear();
             }
         }
@@ -329,24 +329,21 @@ namespace TestWindow
             try
             {
                 //変数宣言 ----------
-                string inStr = SrcStr;//暗号化する文字列
                 string outStr = "";   //暗号化した文字列を格納する変数
                                       //暗号化に使用するキー（６４ｂｉｔ）
                 string _key = "12345678";
                 //初期化ベクター（６４ｂｉｔ）
                 string _iv = "87654321";
                 //初期化ベクターをバイト配列化
-                byte[] _ivByte = new byte[0];
-                _ivByte = System.Text.Encoding.UTF8.GetBytes(_iv);
+                byte[] _ivByte = System.Text.Encoding.UTF8.GetBytes(_iv);
                 //キーをバイト配列化
-                byte[] _keyByte = new byte[0];
-                _keyByte = System.Text.Encoding.UTF8.GetBytes(_key);
+                byte[] _keyByte = System.Text.Encoding.UTF8.GetBytes(_key);
                 //変数宣言おわり -----
 
                 MemoryStream msEncrypt = null;
                 CryptoStream csEncrypt = null;
 
-                byte[] strBytes = System.Text.Encoding.UTF8.GetBytes(inStr);
+                byte[] strBytes = System.Text.Encoding.UTF8.GetBytes(SrcStr);
                 //DESCryptoServiceProviderオブジェクトの作成
                 using (DESCryptoServiceProvider des = new DESCryptoServiceProvider())
                 {
