@@ -188,7 +188,7 @@ namespace TestWindow
             {
                 //経過ポイント
                 /*** チェック項目 ***/
-                bool FLG_TEMP = false;
+                bool FLG_PASSED = false;
 
                 for (int i = 0; i < FLG_PASSPOINTNUM; i++)
                 {
@@ -196,10 +196,10 @@ namespace TestWindow
                     if (target == PassPointArray[i])
                     {
                         //一致していたらフラグを立てる。
-                        FLG_TEMP = true;
+                        FLG_PASSED = true;
                     }
                 }
-                if (FLG_TEMP == false)
+                if (FLG_PASSED == false)
                 {
                     //一致しなかったら配列に格納。ポイント数を増やして、描画ルーチンへ。
                     PassPointArray[FLG_PASSPOINTNUM] = target;
@@ -228,7 +228,7 @@ namespace TestWindow
                 L_DEBUG.Content = MSG;
 
                 //補正値を求める
-                double TEMP = DOTARRAY[0].Width / 2;
+                double HalfDotWd = DOTARRAY[0].Width / 2;
 
                 //キャンバスの初期化
                 CV_MAIN.Children.Clear();
@@ -240,10 +240,10 @@ namespace TestWindow
 
                     MyLine.StrokeThickness = 10;
                     MyLine.Stroke = bru;
-                    MyLine.X1 = (DOTARRAY[PassPointArray[i]].Margin.Left + TEMP);
-                    MyLine.Y1 = (DOTARRAY[PassPointArray[i]].Margin.Top + TEMP);
-                    MyLine.X2 = (DOTARRAY[PassPointArray[i + 1]].Margin.Left + TEMP);
-                    MyLine.Y2 = (DOTARRAY[PassPointArray[i + 1]].Margin.Top + TEMP);
+                    MyLine.X1 = (DOTARRAY[PassPointArray[i]].Margin.Left + HalfDotWd);
+                    MyLine.Y1 = (DOTARRAY[PassPointArray[i]].Margin.Top + HalfDotWd);
+                    MyLine.X2 = (DOTARRAY[PassPointArray[i + 1]].Margin.Left + HalfDotWd);
+                    MyLine.Y2 = (DOTARRAY[PassPointArray[i + 1]].Margin.Top + HalfDotWd);
                     CV_MAIN.Children.Add(MyLine);
                 }
 
@@ -270,8 +270,8 @@ namespace TestWindow
 
                     MyLine.StrokeThickness = 10;
                     MyLine.Stroke = bru;
-                    MyLine.X1 = (DOTARRAY[PassPointArray[FLG_PASSPOINTNUM - 1]].Margin.Left + TEMP);
-                    MyLine.Y1 = (DOTARRAY[PassPointArray[FLG_PASSPOINTNUM - 1]].Margin.Top + TEMP);
+                    MyLine.X1 = (DOTARRAY[PassPointArray[FLG_PASSPOINTNUM - 1]].Margin.Left + HalfDotWd);
+                    MyLine.Y1 = (DOTARRAY[PassPointArray[FLG_PASSPOINTNUM - 1]].Margin.Top + HalfDotWd);
                     MyLine.X2 = x;
                     MyLine.Y2 = y;
                     CV_MAIN.Children.Add(MyLine);
@@ -299,20 +299,20 @@ namespace TestWindow
         private bool Check_OKRoot()
         {
             bool RetBool = false;
-            string StrA = "";
-            string StrB;
+            string RootStr = "";
+            string EncRootStr;
 
             //9点通過することを前提に。
             for (int i = 0; i < 9; i++)
             {
                 //9点を一桁ずつ並べていく。
-                StrA = StrA + PassPointArray[i].ToString();
+                RootStr = RootStr + PassPointArray[i].ToString();
             }
 
             //暗号化する。
-            StrB = StrEncrypt(StrA);
+            EncRootStr = StrEncrypt(RootStr);
 
-            if (OKRootStr == StrB)
+            if (OKRootStr == EncRootStr)
             {
                 RetBool = true;
             }
